@@ -37,6 +37,7 @@ Module power
         set6 = GetINI("SYSTEM", "set6", "", iniPath)
         set8 = GetINI("SYSTEM", "set8", "", iniPath)
         set9 = GetINI("SYSTEM", "set9", "", iniPath)
+        copyright = GetINI("SYSTEM", "copyright", "", iniPath)
     End Sub
 #End Region
 #Region "自动更新"

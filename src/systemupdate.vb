@@ -63,7 +63,7 @@ Public Class systemupdate
                 Me.Close()
             End If
         Catch
-            MsgBox(Err.ToString)
+            MsgBox(Err.Description)
         End Try
     End Sub
 
