@@ -43,44 +43,51 @@ Module power
 #Region "自动更新"
     Sub DownFile(ByVal URL As String, ByVal Filename As String, ByVal Prog As ProgressBar)
         Dim myRequest As HttpWebRequest = DirectCast(WebRequest.Create(URL), HttpWebRequest)
-        Dim myResponse As HttpWebResponse = DirectCast(myRequest.GetResponse(), HttpWebResponse)
-        Dim lTotalSize As Long = myResponse.ContentLength
-        Prog.Maximum = lTotalSize
-        Dim sChunks As System.IO.Stream = myResponse.GetResponseStream()
-        Dim sFile As New System.IO.FileStream(Filename, System.IO.FileMode.Create)
-        Dim lBytesCount As Long = 0
-        Dim iBytesSize As Integer
-        Dim sBuffer(1024) As Byte
-        iBytesSize = sChunks.Read(sBuffer, 0, sBuffer.Length)
-        While iBytesSize > 0
-            lBytesCount = iBytesSize + lBytesCount
-            Application.DoEvents()
-            sFile.Write(sBuffer, 0, iBytesSize)
-            Prog.Value = lBytesCount
-            iBytesSize = sChunks.Read(sBuffer, 0, sBuffer.Length)
-        End While
-        sFile.Close()
-        sChunks.Close()
+        Using myResponse As HttpWebResponse = DirectCast(myRequest.GetResponse(), HttpWebResponse)
+            Dim lTotalSize As Long = myResponse.ContentLength
+            Prog.Maximum = Math.Max(lTotalSize, 0)
+            Dim sChunks As System.IO.Stream = myResponse.GetResponseStream()
+            Using sFile As New System.IO.FileStream(Filename, System.IO.FileMode.Create)
+                Dim lBytesCount As Long = 0
+                Dim iBytesSize As Integer
+                Dim sBuffer(1024) As Byte
+                iBytesSize = sChunks.Read(sBuffer, 0, sBuffer.Length)
+                While iBytesSize > 0
+                    lBytesCount = iBytesSize + lBytesCount
+                    Application.DoEvents()
+                    sFile.Write(sBuffer, 0, iBytesSize)
+                    If lTotalSize < 0 Then Prog.Maximum = lBytesCount
+                    Prog.Value = lBytesCount
+                    iBytesSize = sChunks.Read(sBuffer, 0, sBuffer.Length)
+                End While
+                If lBytesCount < lTotalSize Then Throw New System.IO.EndOfStreamException(URL)
+                sFile.Close()
+                sChunks.Close()
+            End Using
+        End Using
     End Sub
     '无跟踪
     Sub DownFile(ByVal URL As String, ByVal Filename As String)
         Dim myRequest As HttpWebRequest = DirectCast(WebRequest.Create(URL), HttpWebRequest)
-        Dim myResponse As HttpWebResponse = DirectCast(myRequest.GetResponse(), HttpWebResponse)
-        Dim lTotalSize As Long = myResponse.ContentLength
-        Dim sChunks As System.IO.Stream = myResponse.GetResponseStream()
-        Dim sFile As New System.IO.FileStream(Filename, System.IO.FileMode.Create)
-        Dim lBytesCount As Long = 0
-        Dim iBytesSize As Integer
-        Dim sBuffer(1024) As Byte
-        iBytesSize = sChunks.Read(sBuffer, 0, sBuffer.Length)
-        While iBytesSize > 0
-            lBytesCount = iBytesSize + lBytesCount
-            Application.DoEvents()
-            sFile.Write(sBuffer, 0, iBytesSize)
-            iBytesSize = sChunks.Read(sBuffer, 0, sBuffer.Length)
-        End While
-        sFile.Close()
-        sChunks.Close()
+        Using myResponse As HttpWebResponse = DirectCast(myRequest.GetResponse(), HttpWebResponse)
+            Dim lTotalSize As Long = myResponse.ContentLength
+            Dim sChunks As System.IO.Stream = myResponse.GetResponseStream()
+            Using sFile As New System.IO.FileStream(Filename, System.IO.FileMode.Create)
+                Dim lBytesCount As Long = 0
+                Dim iBytesSize As Integer
+                Dim sBuffer(1024) As Byte
+                iBytesSize = sChunks.Read(sBuffer, 0, sBuffer.Length)
+                While iBytesSize > 0
+                    lBytesCount = iBytesSize + lBytesCount
+                    Application.DoEvents()
+                    sFile.Write(sBuffer, 0, iBytesSize)
+                    iBytesSize = sChunks.Read(sBuffer, 0, sBuffer.Length)
+                End While
+                If lBytesCount < lTotalSize Then Throw New System.IO.EndOfStreamException(URL)
+                sFile.Close()
+                sChunks.Close()
+            End Using
+        End Using
     End Sub
 
 #End Region

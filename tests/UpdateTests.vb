@@ -15,6 +15,7 @@ Public Class UpdateTests
     Private ReadOnly dir As String = Application.StartupPath
     Private ReadOnly served As New Dictionary(Of String, Byte())
     Private ReadOnly asked As New List(Of String)
+    Private ReadOnly cut As New List(Of String) ' paths whose body ends a byte short of its length
     Private ReadOnly listener As New HttpListener
 
     ' Serves the files of served on 127.0.0.1 and gives its url
@@ -35,7 +36,8 @@ Public Class UpdateTests
                         End SyncLock
                         Dim data As Byte() = Nothing
                         If served.TryGetValue(c.Request.Url.AbsolutePath, data) Then
-                            c.Response.ContentLength64 = data.Length
+                            c.Response.ContentLength64 = data.Length + If(cut.Contains(c.Request.Url.AbsolutePath), 1, 0)
+                            c.Response.KeepAlive = False
                             c.Response.OutputStream.Write(data, 0, data.Length)
                         Else
                             c.Response.StatusCode = 404
@@ -175,6 +177,12 @@ Public Class UpdateTests
         Settings("[SYSTEM]", "copyright=1.0", "[UPDATE]", "url=" & Serve())
         Using form = Shown()
             Assert.Contains("escape.txt", Click(form).Single())
+        End Using
+        served("/cut.txt") = {1, 2}
+        cut.Add("/cut.txt")
+        Server("1.1", "cut.txt")
+        Using form = Shown()
+            Assert.Contains("cut.txt", Click(form).Single())
         End Using
         Assert.False(File.Exists(Path.Combine(dir, "..", "escape.txt")))
         Assert.Equal("1.0", power.GetINI("SYSTEM", "copyright", "", power.iniPath))
