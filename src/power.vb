@@ -8,24 +8,13 @@ Module power
     Public iniPath As String = ""
 #Region "ini配置文件"
     Function GetINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As String
-        Dim sSection, sAppName, lpDef, sFileName, sResult As String
-        sSection = Section
-        sAppName = AppName
-        lpDef = lpDefault
-        sFileName = FileName
+        Dim sResult As String
         sResult = LSet(sResult, 256)
-        GetPrivateProfileString(sSection, sAppName, lpDef, sResult, Len(sResult), sFileName)
+        GetPrivateProfileString(Section, AppName, lpDefault, sResult, Len(sResult), FileName)
         GetINI = Left(sResult, InStr(sResult, Chr(0)) - 1)
     End Function
     Function WriteINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As Long
-        Dim sSection, sAppName, lpDef, sFileName As String
-        Dim num As Long
-        sSection = Section
-        sAppName = AppName
-        lpDef = lpDefault
-        sFileName = FileName
-        num = WritePrivateProfileString(sSection, sAppName, lpDef, sFileName)
-        WriteINI = num
+        WriteINI = WritePrivateProfileString(Section, AppName, lpDefault, FileName)
     End Function
 
     Sub GetPowerINI()

@@ -7,24 +7,13 @@ Public Class systemupdate
     Private Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     Private Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
     Function GetINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As String
-        Dim sSection, sAppName, lpDef, sFileName, sResult As String
-        sSection = Section
-        sAppName = AppName
-        lpDef = lpDefault
-        sFileName = FileName
+        Dim sResult As String
         sResult = LSet(sResult, 256)
-        GetPrivateProfileString(sSection, sAppName, lpDef, sResult, Len(sResult), sFileName)
+        GetPrivateProfileString(Section, AppName, lpDefault, sResult, Len(sResult), FileName)
         GetINI = Microsoft.VisualBasic.Left(sResult, InStr(sResult, Chr(0)) - 1)
     End Function
     Function WriteINI(ByVal Section As String, ByVal AppName As String, ByVal lpDefault As String, ByVal FileName As String) As Long
-        Dim sSection, sAppName, lpDef, sFileName As String
-        Dim num As Long
-        sSection = Section
-        sAppName = AppName
-        lpDef = lpDefault
-        sFileName = FileName
-        num = WritePrivateProfileString(sSection, sAppName, lpDef, sFileName)
-        WriteINI = num
+        WriteINI = WritePrivateProfileString(Section, AppName, lpDefault, FileName)
     End Function
 #End Region
 #Region "SYSTEM自动更新"
