@@ -7,7 +7,7 @@ Imports System.Windows.Forms
 Imports Xunit
 Imports 关联网页弹窗屏蔽工具
 
-' The jobs of ../shared/JOBS.md through the program's window and module, under mono with a display.
+' The update window and the power module as the program and its callers reach them, under mono with a display.
 ' The runner sits beside the program, so Application.StartupPath is the program's folder.
 Public Class UpdateTests
     Implements IDisposable
